@@ -25,10 +25,10 @@ Module Module1
     Public noorphan = 1
     Public i = 0
     ''' <summary>
-    ''' CodeBase is a file URI, and GetDirectoryName leaves a "file:\" prefix on it. Removing that
-    ''' prefix gives the plain folder path the tool scans.
+    ''' Location is the plain path of the program's own file, so GetDirectoryName gives the folder
+    ''' the tool scans.
     ''' </summary>
-    Public strPath As String = System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly().CodeBase).Replace("file:\", "")
+    Public strPath As String = System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly().Location)
     Public rapport = 0
     Public errorA = 1
 
@@ -172,7 +172,7 @@ Module Module1
         Else
             extension = ".aiml"
             nom = FileN
-            fullname = strPath & "\" & FileN
+            fullname = Path.Combine(strPath, FileN)
         End If
 
         If extension = ".aiml" Then
