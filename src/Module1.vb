@@ -119,6 +119,7 @@ Module Module1
             patternList.Columns.Add("that")
         End If
         patternList.Clear()
+        i = 0
         Dim sauveVar = New DirectoryInfo(strPath)
         Dim fileInfoList = sauveVar.GetFiles()
         Dim fri As FileInfo
@@ -144,7 +145,7 @@ Module Module1
             If FunctionType = "rapport" Or FunctionType = "Redondencie" Then
                 checkRedondencie(FunctionType)
                 System.Threading.Thread.Sleep(1000)
-
+                If FunctionType = "rapport" Then checkOrphanSRAI()
             End If
         End If
 
@@ -350,6 +351,7 @@ Module Module1
 
     Public Function checkOrphanSRAI()
         Dim i = 0
+        noorphan = 1
         Console.ForegroundColor = ConsoleColor.Cyan
         Console.Clear()
 
@@ -360,7 +362,7 @@ Module Module1
 
         Dim rows As DataRow() = patternList.Select("srai <> ''")
         For Each row As DataRow In rows
-            Dim rows2 As DataRow() = patternList.Select("pattern = '" & row(0).ToString().Replace("'", "''") & "'")
+            Dim rows2 As DataRow() = patternList.Select("pattern = '" & row(2).ToString().Replace("'", "''") & "'")
             Dim x = 0
             For Each row2 As DataRow In rows2
                 x = 1
