@@ -82,22 +82,15 @@ Public Class Module1Tests
         Assert.Contains("<pattern>BYE</pattern>", text)
     End Sub
 
-    <Fact>
-    Public Sub A_RemovesQuotesFromSraiAndPattern()
-        Write("a.aiml", Cat("WHAT'S UP", "<srai>WHAT'S NEW</srai>"))
-        Module1.LoadFiles("quote")
+    <Theory>
+    <InlineData("quote", "'")>
+    <InlineData("dash", "-")>
+    Public Sub A_and_T_RemoveTheirSignFromSraiAndPattern(mode As String, sign As String)
+        Write("a.aiml", Cat("WHAT" & sign & "S UP", "<srai>WHAT" & sign & "S NEW</srai>"))
+        Module1.LoadFiles(mode)
         Dim text = Read("a.aiml")
         Assert.Contains("<pattern>WHAT S UP</pattern>", text)
         Assert.Contains("<srai>WHAT S NEW</srai>", text)
-    End Sub
-
-    <Fact>
-    Public Sub T_RemovesDashesFromSraiAndPattern()
-        Write("a.aiml", Cat("UP-DOC", "<srai>WHAT-NEW</srai>"))
-        Module1.LoadFiles("dash")
-        Dim text = Read("a.aiml")
-        Assert.Contains("<pattern>UP DOC</pattern>", text)
-        Assert.Contains("<srai>WHAT NEW</srai>", text)
     End Sub
 
     <Fact>
