@@ -244,15 +244,17 @@ Module Module1
                     patternL = xmlNode.SelectSingleNode("pattern").InnerXml
 
                     If (FunctionType = "quote") Then
-                        xmlNode.SelectSingleNode("pattern").InnerText = xmlNode.SelectSingleNode("pattern").InnerText.Replace("'", " ")
+                        xmlNode.SelectSingleNode("pattern").InnerXml = xmlNode.SelectSingleNode("pattern").InnerXml.Replace("'", " ")
                     End If
                     If FunctionType = "dash" Then
-                        xmlNode.SelectSingleNode("pattern").InnerText = xmlNode.SelectSingleNode("pattern").InnerText.Replace("-", " ")
+                        xmlNode.SelectSingleNode("pattern").InnerXml = xmlNode.SelectSingleNode("pattern").InnerXml.Replace("-", " ")
                     End If
 
                     If FunctionType = "ucase" Then
-                        xmlNode.SelectSingleNode("pattern").InnerXml = patternL.ToUpper
-                        ' Drops a period just before a tag, e.g. "HI.<BOT/>" becomes "HI<BOT/>".
+                        For Each textNode As XmlNode In xmlNode.SelectNodes("pattern//text()")
+                            textNode.Value = textNode.Value.ToUpper
+                        Next
+                        ' Drops a period just before a tag, e.g. "HI.<bot/>" becomes "HI<bot/>".
                         xmlNode.SelectSingleNode("pattern").InnerXml = xmlNode.SelectSingleNode("pattern").InnerXml.Replace(".<", "<")
                     End If
 
@@ -341,9 +343,7 @@ Module Module1
             Console.ForegroundColor = ConsoleColor.Red
             logs("Wahoo there is redondancies, please fix them")
 
-        Else
-            ' This message is shown in every mode other than "rapport", even when duplicates were
-            ' found.
+        ElseIf i = 0 Then
             logs("No redondencies, all is clean !")
         End If
 

@@ -69,7 +69,7 @@ Public Class Module1Tests
         Module1.LoadFiles("ucase")
         Dim text = Read("a.aiml")
         Assert.Contains("<pattern>HELLO THERE</pattern>", text)
-        Assert.Contains("<pattern>HI<BOT NAME=""NAME"" /></pattern>", text)
+        Assert.Contains("<pattern>HI<bot name=""name"" /></pattern>", text)
     End Sub
 
     <Fact>
@@ -86,10 +86,10 @@ Public Class Module1Tests
     <InlineData("quote", "'")>
     <InlineData("dash", "-")>
     Public Sub A_and_T_RemoveTheirSignFromSraiAndPattern(mode As String, sign As String)
-        Write("a.aiml", Cat("WHAT" & sign & "S UP", "<srai>WHAT" & sign & "S NEW</srai>"))
+        Write("a.aiml", Cat("WHAT" & sign & "S UP <bot name=""name""/>", "<srai>WHAT" & sign & "S NEW</srai>"))
         Module1.LoadFiles(mode)
         Dim text = Read("a.aiml")
-        Assert.Contains("<pattern>WHAT S UP</pattern>", text)
+        Assert.Contains("<pattern>WHAT S UP <bot name=""name"" /></pattern>", text)
         Assert.Contains("<srai>WHAT S NEW</srai>", text)
     End Sub
 
