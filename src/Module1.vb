@@ -28,7 +28,7 @@ Module Module1
     ''' Location is the plain path of the program's own file, so GetDirectoryName gives the folder
     ''' the tool scans.
     ''' </summary>
-    Public strPath As String = System.IO.Path.GetDirectoryName([System].Reflection.Assembly.GetExecutingAssembly().Location)
+    Public strPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
     Public rapport = 0
     Public errorA = 1
 
