@@ -120,8 +120,8 @@ Module Module1
         End If
         patternList.Clear()
         i = 0
-        Dim sauveVar = New DirectoryInfo(strPath)
-        Dim fileInfoList = sauveVar.GetFiles()
+        Dim folder = New DirectoryInfo(strPath)
+        Dim fileInfoList = folder.GetFiles()
         Dim fri As FileInfo
         Dim ret As Object
         For Each fri In fileInfoList
