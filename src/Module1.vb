@@ -123,11 +123,9 @@ Module Module1
         Dim folder = New DirectoryInfo(strPath)
         Dim fileInfoList = folder.GetFiles()
         Dim fri As FileInfo
-        Dim ret As Object
         For Each fri In fileInfoList
-            ret = parse(fri, FunctionType)
             ' parse returns 0 after a file fails to load, and every later file is skipped.
-            If ret = 0 Then
+            If parse(fri, FunctionType) = 0 Then
                 Exit For
             End If
         Next
@@ -350,7 +348,6 @@ Module Module1
     End Function
 
     Public Function checkOrphanSRAI()
-        Dim i = 0
         noorphan = 1
         Console.ForegroundColor = ConsoleColor.Cyan
         Console.Clear()
